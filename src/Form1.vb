@@ -89,7 +89,7 @@ Public Class Form1
         End If
         Return rKontrahent_KNT
     End Function
-    Private Function Uzyj_KNT_Nieokreslony(rKontrahent_KNT As CDNHeal.Kontrahent, pom_tab_TraNag_row) As CDNHeal.Kontrahent
+    Private Function Uzyj_KNT_Nieokreslony(rKontrahent_KNT As CDNHeal.Kontrahent, pom_tab_TraNag_row As Object) As CDNHeal.Kontrahent
         sesja_KNT = JK_OPT_Login.CreateSession
         ' The customer with code !NIEOKREŚLONY! must already exist. Its fields are set on the
         ' object returned to the caller, and this function calls no Save.
