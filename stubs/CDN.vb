@@ -166,8 +166,9 @@ Namespace CDNHeal
         Friend Sesja As CDNBase.AdoSession
 
         Public Function Item(Filtr As String) As Kontrahent
+            Dim w = Sesja.Wiersz("Kontrahenci", Filtr)
             Dim k = Sesja.Dodaj(New KontrahentClass)
-            k.Wczytaj(Sesja.Wiersz("Kontrahenci", Filtr))
+            k.Wczytaj(w)
             Return k
         End Function
 
