@@ -58,7 +58,7 @@ Public Class Form1
                 ' A result of 0 is treated as an invalid number. The NIP is then cleared and the
                 ' acronym is built from F5 instead.
                 If rKontrahent_KNT.NumerNIP.SprawdzNIP("", pom_NIP_KNT) = 0 Then
-                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#PBłędny NIP: " & pom_NIP_KNT & " !|" & "Akronimem kontrahenta będzie: " & (pom_tab_TraNag_row("f8") & "").ToString, False, "", False, False)
+                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#PBłędny NIP: " & pom_NIP_KNT & " !|" & "Akronimem kontrahenta będzie: " & (pom_tab_TraNag_row("f5") & "").ToString, False, "", False, False)
                     pom_NIP_KNT = ""
                 End If
                 ' ustalamy kod kontrahenta
@@ -298,8 +298,8 @@ Public Class Form1
                     End If
                 End Try
                 ' licznik is checked after the row has been handled. The loop exits once it
-                ' exceeds 10.
-                If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo And licznik > 10 Then
+                ' reaches 10.
+                If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo And licznik >= 10 Then
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CWersja DEMO przenosi max 10 dokumentów.", False, "", False, False)
                     Exit For
                 End If
@@ -334,7 +334,7 @@ Public Class Form1
                     ' same comma rule applies. "10.50" plus "4.25" gives a net total of 14.75.
                     pom_WartoscNetto += (wiersz("f11") & "").ToString.Replace(".", ",")
                     pom_WartoscVAT += (wiersz("f12") & "").ToString.Replace(".", ",")
-                    If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo And licznik > 10 Then
+                    If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo And licznik >= 10 Then
                         JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CWersja DEMO przenosi max 10 dokumentów.", False, "", False, False)
                         Exit For
                     End If
@@ -348,8 +348,8 @@ Public Class Form1
                     ' then cleared and replaced by the monthly title.
                     rKontrahent_KNT = Dodaj_KNT(pom_Select(0))
                     ' The month in the title comes from the first receipt in file order, read from
-                    ' column index 1.
-                    rKontrahent_KNT.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)(1)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
+                    ' column index 3 (F3).
+                    rKontrahent_KNT.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)(3)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
                     rKontrahent_KNT.Nazwa2 = ""
                     rKontrahent_KNT.Nazwa3 = ""
                     rKontrahent_KNT.Adres2 = ""
@@ -357,7 +357,7 @@ Public Class Form1
                     rVat.NipE = rKontrahent_KNT.NipE
                     ' The number in brackets is the count of selected receipt rows, for example
                     ' "(37)".
-                    rVat.Dokument = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)(1)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM") & " (" & pom_Select.Length & ")"
+                    rVat.Dokument = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)(3)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM") & " (" & pom_Select.Length & ")"
                     rVat.JPK_FA = 1
                     rVat.Typ = 2
                     rVat.Rejestr = "SPRZEDAŻ"
