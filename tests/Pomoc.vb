@@ -1,11 +1,12 @@
-' Drives Form1 as a user does: opens it on a fresh copy of the shipped company, answers its dialogs
-' and reads the company file that the host stand-in wrote.
+' Drives Form1 as a user does: opens it on a fresh copy of the shipped company and a new status
+' log, answers its dialogs and reads the company file that the host stand-in wrote.
 Module Pomoc
     ReadOnly Katalog As String = AppDomain.CurrentDomain.BaseDirectory
 
     Function Otworz_Form1() As Form1
         IO.Directory.CreateDirectory(IO.Path.Combine(Katalog, "DaneTestowe"))
         IO.File.Copy(IO.Path.Combine(Katalog, "Dane", "CDN_Demo.xml"), IO.Path.Combine(Katalog, "DaneTestowe", "CDN_Demo.xml"), True)
+        JK_Bibliotekax_4.Module_Form_Status.Okno_Statusu?.Close()
         Dim f As New Form1
         f.Show()
         Application.DoEvents()

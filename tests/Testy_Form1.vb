@@ -37,8 +37,9 @@ Public Class Testy_Form1
 
     <Fact>
     Public Sub Import_FakturyZakladajaKontrahentow()
-        Wczytaj(f, {"FV/1", "Alfa", "526-025-02 74", "100.50"}, {"FV/2", "Beta Sp", "123", "20"}, {"FV/3", "", "", "30"})
+        Wczytaj(f, {"FV/1", "Alfa", "526-025-02 74", "100.50"}, {"FV/2", "Beta Sp", "123", "20"}, {"FV/3", "", "", "30"}, {"FV/4", "Alfa", "5260250274", "x"})
         Odpowiedz(Sub() f.Button_Zapisz.PerformClick())
+        Assert.Contains("Błąd generowania zapisu VAT!", Status)
         Dim knt = Firma().Tables("Kontrahenci")
         Dim alfa = knt.Select("Knt_Kod='5260250274'").Single, beta = knt.Select("Knt_Kod='BetaSp'").Single
         Assert.Equal({"5260250274", "0"}, {alfa("Knt_Nip"), alfa("Knt_Finalny")})
@@ -46,7 +47,8 @@ Public Class Testy_Form1
         Assert.Contains("Akronimem kontrahenta będzie: Beta Sp", Status)
         Dim z = Zapisy()
         Assert.Equal({"FV/1", "FV/2", "FV/3"}, z.Select(Function(r) r("VaN_Dokument")))
-        ' FV/3: no NIP and no name, so its contractor can't be saved and !NIEOKREŚLONY! (id 1) is used.
+        ' FV/3: no NIP and no name, so its contractor can't be saved and !NIEOKREŚLONY! (id 1) is used;
+        ' FV/4's amount is no number, so it is logged and skipped.
         Assert.Equal({alfa("Knt_Id"), beta("Knt_Id"), "1"}, z.Select(Function(r) r("VaN_PodmiotId")))
         Assert.Equal({"SPRZEDAŻ", "2026-03-15"}, {z(0)("VaN_Rejestr"), Left(z(0)("VaN_DataZap"), 10)})
         Dim e = Firma().Tables("RejestryVatElementy").Select("VaE_VaNId=" & z(0)("VaN_Id")).Single
