@@ -134,9 +134,8 @@ Namespace JK_Bibliotekax_4
     End Module
 
     Public Module JK_Rejestry
-        Public Sub Rejestr_Zapisz(Nazwa As String, Wartosc As String, Optional Wszyscy_Uzytkownicy As Boolean = False)
-            Dim gałąź = If(Wszyscy_Uzytkownicy, Microsoft.Win32.Registry.LocalMachine, Microsoft.Win32.Registry.CurrentUser)
-            Using klucz = gałąź.CreateSubKey("Software\" & Application.ProductName)
+        Public Sub Rejestr_Zapisz(Nazwa As String, Wartosc As String, Optional Opcja As Boolean = False)
+            Using klucz = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\" & Application.ProductName)
                 klucz.SetValue(Nazwa, Wartosc)
             End Using
         End Sub
