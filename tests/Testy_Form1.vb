@@ -10,6 +10,10 @@ Public Class Testy_Form1
         Return Firma().Tables("RejestryVat").Select("", "VaN_Id")
     End Function
 
+    Private Function Element(Zapis As DataRow) As DataRow
+        Return Firma().Tables("RejestryVatElementy").Select("VaE_VaNId=" & Zapis("VaN_Id")).Single
+    End Function
+
     <Fact>
     Public Sub Start_PokazujeFirmyILicencje()
         Assert.StartsWith("Import VAT z Patron [DEMO ver.", f.Text)
@@ -51,7 +55,7 @@ Public Class Testy_Form1
         ' FV/4's amount is no number, so it is logged and skipped.
         Assert.Equal({alfa("Knt_Id"), beta("Knt_Id"), "1"}, z.Select(Function(r) r("VaN_PodmiotId")))
         Assert.Equal({"SPRZEDAŻ", "2026-03-15"}, {z(0)("VaN_Rejestr"), Left(z(0)("VaN_DataZap"), 10)})
-        Dim e = Firma().Tables("RejestryVatElementy").Select("VaE_VaNId=" & z(0)("VaN_Id")).Single
+        Dim e = Element(z(0))
         Assert.Equal({"100.5", "23"}, {e("VaE_Netto"), e("VaE_VAT")})
     End Sub
 
@@ -94,7 +98,7 @@ Public Class Testy_Form1
         Dim z = Zapisy()
         Assert.Equal({"FV/1", "Paragony z 2026-03 (2)"}, z.Select(Function(r) r("VaN_Dokument")))
         Assert.Equal({"Paragony z 2026-03", "2026-03-31"}, {z(1)("VaN_Nazwa1"), Left(z(1)("VaN_DataZap"), 10)})
-        Dim e = Firma().Tables("RejestryVatElementy").Select("VaE_VaNId=" & z(1)("VaN_Id")).Single
+        Dim e = Element(z(1))
         Assert.Equal({"3.75", "46"}, {e("VaE_Netto"), e("VaE_VAT")})
     End Sub
 
