@@ -227,9 +227,10 @@ Public Class Form1
             Dim ileDok As Integer = _DataTable.Rows.Count
             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, "#C", "") & "Liczba dokumentów do przeniesienia: " & ileDok & IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, " - wersja DEMO przenosi max 10 dokumentów.", ""), False, "", False, False)
             Dim pom_Select() As DataRow
-            ' Invoices are the rows whose F10 cell is null-free. They are sorted by F23, the
-            ' padded line number, so entries are created in file order.
-            pom_Select = _DataTable.Select("not f10 is null", "f23")
+            ' Invoices are the rows with a NIP in F10 (the loaded file gives an empty F10 as "",
+            ' not null). They are sorted by F23, the padded line number, so entries are created in
+            ' file order.
+            pom_Select = _DataTable.Select("trim(isnull(f10, '')) <> ''", "f23")
             'Faktury
             For Each wiersz As DataRow In pom_Select
                 licznik += 1
@@ -320,9 +321,9 @@ Public Class Form1
             Dim pom_WartoscVAT As Double
             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, "#C", "") & "Liczba dokumentów do przeniesienia: " & ileDok & IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, " - wersja DEMO przenosi max 10 dokumentów.", ""), False, "", False, False)
             Dim pom_Select() As DataRow
-            ' Receipts are the rows whose F10 cell is null. Together with the filter in Dodaj_Vat,
-            ' every loaded row falls into exactly one of the two groups.
-            pom_Select = _DataTable.Select("f10 is null", "f23")
+            ' Receipts are the rows with no NIP: F10 null, empty or blank. Together with the filter
+            ' in Dodaj_Vat, every loaded row falls into exactly one of the two groups.
+            pom_Select = _DataTable.Select("trim(isnull(f10, '')) = ''", "f23")
             If pom_Select.Length > 0 Then
                 'Paragony
                 For Each wiersz As DataRow In pom_Select

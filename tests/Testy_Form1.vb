@@ -41,7 +41,7 @@ Public Class Testy_Form1
 
     <Fact>
     Public Sub Import_FakturyZakladajaKontrahentow()
-        Wczytaj(f, {"FV/1", "Alfa", "526-025-02 74", "100.50"}, {"FV/2", "Beta Sp", "123", "20"}, {"FV/3", "", "", "30"}, {"FV/4", "Alfa", "5260250274", "x"})
+        Wczytaj(f, {"FV/1", "Alfa", "526-025-02 74", "100.50"}, {"FV/2", "Beta Sp", "123", "20"}, {"FV/3", "", "0", "30"}, {"FV/4", "Alfa", "5260250274", "x"})
         Odpowiedz(Sub() f.Button_Zapisz.PerformClick())
         Assert.Contains("Błąd generowania zapisu VAT!", Status)
         Dim knt = Firma().Tables("Kontrahenci")
@@ -51,7 +51,7 @@ Public Class Testy_Form1
         Assert.Contains("Akronimem kontrahenta będzie: Beta Sp", Status)
         Dim z = Zapisy()
         Assert.Equal({"FV/1", "FV/2", "FV/3"}, z.Select(Function(r) r("VaN_Dokument")))
-        ' FV/3: no NIP and no name, so its contractor can't be saved and !NIEOKREŚLONY! (id 1) is used;
+        ' FV/3: an invalid NIP and no name, so its contractor can't be saved and !NIEOKREŚLONY! (id 1) is used;
         ' FV/4's amount is no number, so it is logged and skipped.
         Assert.Equal({alfa("Knt_Id"), beta("Knt_Id"), "1"}, z.Select(Function(r) r("VaN_PodmiotId")))
         Assert.Equal({"SPRZEDAŻ", "2026-03-15"}, {z(0)("VaN_Rejestr"), Left(z(0)("VaN_DataZap"), 10)})
@@ -91,9 +91,6 @@ Public Class Testy_Form1
     <Fact>
     Public Sub Paragony_JedenZapisMiesieczny()
         Wczytaj(f, {"FV/1", "Alfa", "5260250274", "10"}, {"PA/1", "Klient", "", "1.50"}, {"PA/2", "Klient", "", "2.25"})
-        For Each w As DataRow In f._DataTable.Select("f1 like 'PA*'")
-            w("F10") = DBNull.Value
-        Next
         Odpowiedz(Sub() f.Button_Zapisz.PerformClick())
         Dim z = Zapisy()
         Assert.Equal({"FV/1", "Paragony z 2026-03 (2)"}, z.Select(Function(r) r("VaN_Dokument")))
