@@ -326,21 +326,23 @@ Public Class Form1
             pom_Select = _DataTable.Select("trim(isnull(f10, '')) = ''", "f23")
             If pom_Select.Length > 0 Then
                 'Paragony
-                For Each wiersz As DataRow In pom_Select
-                    licznik += 1
-                    JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & CStr(licznik) & " z " & CStr(ileDok) & " ) " & "Generuję zapisy vat dla kontrahenta: " & IIf(JK_Bibliotekax_4.JK_Null(wiersz("f5"), "").ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(wiersz("f5"), "")), False, "", False, False)
-                    TSL_Status.Text = "(" & CStr(licznik) & " z " & CStr(ileDok) & " ) " & "Generuję zapisy vat dla kontrahenta: " & IIf(JK_Bibliotekax_4.JK_Null(wiersz("f5"), "").ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(wiersz("f5"), ""))
-                    My.Application.DoEvents()
-                    ' Adding a string to a Double converts it with the current culture, so the
-                    ' same comma rule applies. "10.50" plus "4.25" gives a net total of 14.75.
-                    pom_WartoscNetto += (wiersz("f11") & "").ToString.Replace(".", ",")
-                    pom_WartoscVAT += (wiersz("f12") & "").ToString.Replace(".", ",")
-                    If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo And licznik >= 10 Then
-                        JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CWersja DEMO przenosi max 10 dokumentów.", False, "", False, False)
-                        Exit For
-                    End If
-                Next
                 Try
+                    For Each wiersz As DataRow In pom_Select
+                        licznik += 1
+                        JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & CStr(licznik) & " z " & CStr(ileDok) & " ) " & "Generuję zapisy vat dla kontrahenta: " & IIf(JK_Bibliotekax_4.JK_Null(wiersz("f5"), "").ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(wiersz("f5"), "")), False, "", False, False)
+                        TSL_Status.Text = "(" & CStr(licznik) & " z " & CStr(ileDok) & " ) " & "Generuję zapisy vat dla kontrahenta: " & IIf(JK_Bibliotekax_4.JK_Null(wiersz("f5"), "").ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(wiersz("f5"), ""))
+                        My.Application.DoEvents()
+                        ' Adding a string to a Double converts it with the current culture, so the
+                        ' same comma rule applies. "10.50" plus "4.25" gives a net total of 14.75. An
+                        ' amount that is no number, an empty one too, is logged as an error below and
+                        ' no receipt entry is written.
+                        pom_WartoscNetto += (wiersz("f11") & "").ToString.Replace(".", ",")
+                        pom_WartoscVAT += (wiersz("f12") & "").ToString.Replace(".", ",")
+                        If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo And licznik >= 10 Then
+                            JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CWersja DEMO przenosi max 10 dokumentów.", False, "", False, False)
+                            Exit For
+                        End If
+                    Next
                     JK_OPT_Sesja = JK_OPT_Login.CreateSession()
                     Dim rVat As CDNRVAT.VATClass = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
                     'uzupełnianie nagłówka

@@ -97,6 +97,12 @@ Public Class Testy_Form1
         Assert.Equal({"Paragony z 2026-03", "2026-03-31"}, {z(1)("VaN_Nazwa1"), Left(z(1)("VaN_DataZap"), 10)})
         Dim e = Element(z(1))
         Assert.Equal({"3.75", "46"}, {e("VaE_Netto"), e("VaE_VAT")})
+        ' A receipt with an empty amount: the error is logged, no entry is written, the run ends.
+        Wczytaj(f, {"PA/3", "Klient", "", ""})
+        Odpowiedz(Sub() f.Button_Zapisz.PerformClick())
+        Assert.Contains("Błąd generowania zapisu VAT!", Status)
+        Assert.Equal(2, Zapisy().Length)
+        Assert.False(f.Button_Zapisz.Enabled)
     End Sub
 
     <Fact>
