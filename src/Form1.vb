@@ -137,7 +137,8 @@ Public Class Form1
             sqlCnn.Open()
 
             ' This shared command object is set in the library module. Commands run through it
-            ' time out after 15 seconds.
+            ' time out after 15 seconds. The connection of the company chosen before is released.
+            JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command?.Connection?.Dispose()
             JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command = New System.Data.SqlClient.SqlCommand
             JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command.Connection = sqlCnn
             JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
