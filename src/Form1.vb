@@ -247,8 +247,9 @@ Public Class Form1
                     'uzupełnianie nagłówka
                     Dim rKontrahent_KNT As CDNHeal.Kontrahent
                     Try
-                        ' A blank F10 is looked up as "Paragon". Any exception from this lookup
-                        ' leads to Dodaj_KNT, which either creates the customer or falls back to
+                        ' A blank F10 would be looked up as "Paragon", but the filter above leaves
+                        ' such rows to Dodaj_VatPA. Any exception from this lookup leads to
+                        ' Dodaj_KNT, which either creates the customer or falls back to
                         ' !NIEOKREŚLONY!.
                         rKontrahent_KNT = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & IIf(JK_Bibliotekax_4.JK_Null(wiersz("f10"), "").ToString.Trim = "", "Paragon", JK_Bibliotekax_4.JK_Null(wiersz("f10"), "")).ToString.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'")
                     Catch ex As Exception
