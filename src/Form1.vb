@@ -123,7 +123,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
+    Private Sub ComboBox_Bazy_Wielofirmowosc_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
         ' The database connection is opened only for licence levels above 1.
         If JK_Bibliotekax_4.Module_JK_Licencja._Licencja_WersjaNr > 1 Then
             Dim Firm() As String
