@@ -159,10 +159,8 @@ Public Class Form1
         If OpenFileDialog1.FileName = "*.txt" Then Exit Sub
         JK_Bibliotekax_4.module_jk_progres.JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
         Try
-            Dim col_tab As DataColumn
             ' Columns F0 to F24 are all strings. F23 holds the line number used for ordering.
             For i As Integer = 0 To 24
-                col_tab = New System.Data.DataColumn
                 _DataTable.Columns.Add("F" & i, System.Type.GetType("System.String"))
 
             Next
