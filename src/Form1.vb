@@ -40,7 +40,7 @@ Public Class Form1
 
     End Sub
     Function Dodaj_KNT(pom_tab_TraNag_row) As CDNHeal.Kontrahent
-        Dim rKontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.KontrahentClass
+        Dim rKontrahent_KNT As CDNHeal.Kontrahent
         rKontrahent_KNT = Nothing
 
         If RadioButton_Nieokreslony.Checked Then

@@ -158,22 +158,18 @@ Namespace CDNHeal
         End Sub
     End Class
 
-    Public Class KontrahentClass
-        Inherits Kontrahent
-    End Class
-
     Public Class Kontrahenci
         Friend Sesja As CDNBase.AdoSession
 
         Public Function Item(Filtr As String) As Kontrahent
             Dim w = Sesja.Wiersz("Kontrahenci", Filtr)
-            Dim k = Sesja.Dodaj(New KontrahentClass)
+            Dim k = Sesja.Dodaj(New Kontrahent)
             k.Wczytaj(w)
             Return k
         End Function
 
         Public Function AddNew() As Kontrahent
-            Return Sesja.Dodaj(New KontrahentClass)
+            Return Sesja.Dodaj(New Kontrahent)
         End Function
     End Class
 
