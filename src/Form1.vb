@@ -350,9 +350,8 @@ Public Class Form1
                     ' The customer is built from the first receipt row. Its names and address are
                     ' then cleared and replaced by the monthly title.
                     rKontrahent_KNT = Dodaj_KNT(pom_Select(0))
-                    ' The month in the title comes from the first receipt in file order, read from
-                    ' column index 3 (F3).
-                    rKontrahent_KNT.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)(3)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
+                    ' The month in the title comes from F3 of the first receipt in file order.
+                    rKontrahent_KNT.Nazwa1 = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)("f3")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM")
                     rKontrahent_KNT.Nazwa2 = ""
                     rKontrahent_KNT.Nazwa3 = ""
                     rKontrahent_KNT.Adres2 = ""
@@ -360,7 +359,7 @@ Public Class Form1
                     rVat.NipE = rKontrahent_KNT.NipE
                     ' The number in brackets is the count of selected receipt rows, for example
                     ' "(37)".
-                    rVat.Dokument = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)(3)), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM") & " (" & pom_Select.Length & ")"
+                    rVat.Dokument = "Paragony z " & Format(CDate(Format(CDate(pom_Select(0)("f3")), "yyyy-MM-01")).AddMonths(1).AddDays(-1), "yyyy-MM") & " (" & pom_Select.Length & ")"
                     rVat.JPK_FA = 1
                     rVat.Typ = 2
                     rVat.Rejestr = "SPRZEDAŻ"
